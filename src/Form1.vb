@@ -70,23 +70,23 @@ ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String)
 
             If strSave Like "*.jpg" Or strSave Like "*.gif" Or strSave Like "*.png" Or strSave Like "*.wmf" Or strSave Like "*.jpeg" Then
 
-                If File.Exists(strSave) Then
-                    strHenkan = strSave
-                    strSave = Dir(strSave)
+                If File.Exists(strOtherTempPath) Then
+                    strHenkan = strOtherTempPath
+                    strSave = Dir(strOtherTempPath)
 
                     ' The last dot is used, so "a.b.png" becomes "a.b.bmp" on the desktop.
                     strSave = Microsoft.VisualBasic.Left(strSave, InStrRev(strSave, ".") - 1) & ".bmp"
-                    strSave = Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory) & "\" & strSave
+                    strSave = Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory) & Path.DirectorySeparatorChar & strSave
                 Else
                     End
                 End If
 
             ElseIf strSave Like "*.bmp" Then
-                If File.Exists(strSave) Then
-                    strHenkan = strSave
-                    strSave = Dir(strSave)
+                If File.Exists(strOtherTempPath) Then
+                    strHenkan = strOtherTempPath
+                    strSave = Dir(strOtherTempPath)
                     strSave = Microsoft.VisualBasic.Left(strSave, InStrRev(strSave, ".") - 1) & ".jpg"
-                    strSave = Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory) & "\" & strSave
+                    strSave = Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory) & Path.DirectorySeparatorChar & strSave
                     ' ReDim without Preserve clears the array, and the length of 3 makes a dropped
                     ' bitmap take format 1 (JPEG) below.
                     ReDim [ParamArray](2)
