@@ -115,13 +115,16 @@ ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String)
                         cp.Save(strSave, System.Drawing.Imaging.ImageFormat.Png)
                         Save_mode = 1
                     Case 4
-                        cp.Save(strSave, System.Drawing.Imaging.ImageFormat.Icon)
+                        ' GDI+ has no icon encoder, so an Icon made from the bitmap writes the file.
+                        Using ico As New FileStream(strSave, FileMode.Create)
+                            Icon.FromHandle(cp.GetHicon()).Save(ico)
+                        End Using
                         Save_mode = 1
                     Case 5
                         cp.Save(strSave, System.Drawing.Imaging.ImageFormat.Tiff)
                         Save_mode = 1
                     Case 6
-                        cp.Save(strSave, System.Drawing.Imaging.ImageFormat.MemoryBmp)
+                        cp.Save(strSave, System.Drawing.Imaging.ImageFormat.Bmp)
                         Save_mode = 1
 
                 End Select

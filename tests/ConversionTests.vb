@@ -38,6 +38,7 @@ Public Class ConversionTests
             Case "47-49" : Return "GIF"
             Case "89-50" : Return "PNG"
             Case "49-49", "4D-4D" : Return "TIFF"
+            Case "00-00" : Return "ICO"
         End Select
         Return head
     End Function
@@ -63,7 +64,7 @@ Public Class ConversionTests
     Public Sub SavesInTheNumberedFormat()
         MakeImage("red.png", Imaging.ImageFormat.Png)
         Dim formats() As String = {"0", "1", "2", "3", "4", "5", "6", "7", "x"}
-        Dim expected() As String = {"BMP", "JPEG", "GIF", "PNG", "PNG", "TIFF", "PNG", "BMP", "BMP"}
+        Dim expected() As String = {"BMP", "JPEG", "GIF", "PNG", "ICO", "TIFF", "BMP", "BMP", "BMP"}
         For i As Integer = 0 To formats.Length - 1
             Run("red.png,out" & i & "," & formats(i))
             Assert.Equal(expected(i), Kind("out" & i))
