@@ -14,14 +14,12 @@ ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String)
     End Sub
     Public Function GetIni(ByVal ApName As String, ByVal KeyName As String, ByVal Defaults As String, ByVal Filename As String) As String
         Dim buffer As String
-        Dim returnVal As String
 
         buffer = Space(255)
         Call GetPrivateProfileString(ApName, KeyName, Defaults, buffer, Len(buffer), Filename)
         ' GetPrivateProfileString ends the value with a null character, so only the text before
         ' the first Chr(0) is returned; the 255-character buffer limits values to 254 characters.
-        returnVal = Microsoft.VisualBasic.Left(buffer, InStr(buffer, Chr(0)) - 1)
-        GetIni = returnVal
+        GetIni = Microsoft.VisualBasic.Left(buffer, InStr(buffer, Chr(0)) - 1)
     End Function
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim strOtherTempPath As String
